@@ -6,6 +6,7 @@ Module SqlBulkCopyExtensions
     ''' SqlBulkCopy object, and returns a reference to this
     ''' SqlBulkCopyColumnMapping object.
     ''' </summary>
+    <Runtime.CompilerServices.Extension>
     Public Function AddColumnMapping(ByVal sbc As SqlBulkCopy, ByVal sourceColumnOrdinal As Integer, ByVal targetColumnOrdinal As Integer) As SqlBulkCopyColumnMapping
         ' Ordinals are zero-based. SqlBulkCopy will not write when one mapping set mixes ordinals
         ' and names, so use a single overload per copy.
@@ -20,6 +21,7 @@ Module SqlBulkCopyExtensions
     ''' SqlBulkCopy object, and returns a reference to this
     ''' SqlBulkCopyColumnMapping object.
     ''' </summary>
+    <Runtime.CompilerServices.Extension>
     Public Function AddColumnMapping(ByVal sbc As SqlBulkCopy, ByVal sourceColumn As String, ByVal targetColumn As String) As SqlBulkCopyColumnMapping
         ' Names are matched against source and destination column names.
         Dim sbcMap As New SqlBulkCopyColumnMapping(sourceColumn, targetColumn)

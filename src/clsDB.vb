@@ -1606,7 +1606,6 @@ Public MustInherit Class clsDB
             RaiseProgress(0, 100, String.Format("Exporting {0}...", Proper(TableName)))
 
             Dim RecordCount As Long
-            Dim sqlstring As String = SQLString
             If sqlstring = "" Then
                 RecordCount = GetRecordCount(TableName)
                 sqlstring = String.Format("SELECT * FROM {0}", FullTableName(TableName))
@@ -3199,7 +3198,7 @@ Public MustInherit Class clsDB
 
     End Sub
 
-    Public Sub RaiseProgress(ByVal Value As Long, ByVal MaxValue As Long, ByVal ProgressText As String)
+    Public Sub RaiseProgress(ByVal Value As Long, ByVal MaxValue As Long, Optional ByVal ProgressText As String = "")
 
         RaiseEvent Progress(Me, Value, MaxValue, ProgressText)
 

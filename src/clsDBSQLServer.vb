@@ -313,7 +313,7 @@ Public Class clsDBSQLServer
 								Dim dt1 As DateTime = Date.MinValue
 								' Dates that cannot be parsed are stored as NULL rather than
 								' logged as errors.
-								If DateTime.TryParse(inLine(j), System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt1) Then
+								If Date.TryParse(inLine(j), System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt1) Then
 									dr(fldIn) = dt1
 								Else
 									dr(fldIn) = DBNull.Value

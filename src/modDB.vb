@@ -5,7 +5,11 @@ Module modDB
 
     Friend TempPath As String = String.Format("{0}\WRDB", My.Computer.FileSystem.SpecialDirectories.Temp)
 
-    Friend Function TestNull(ByVal Value As Object, ByVal DefaultValue As Object) As Object
+    Friend Function Is64BitProcess() As Boolean
+        Return Environment.Is64BitProcess
+    End Function
+
+    Friend Function TestNull(ByVal Value As Object, Optional ByVal DefaultValue As Object = Nothing) As Object
         ' DBNull, Nothing and the empty string all yield DefaultValue. A string of spaces is not
         ' empty and is returned as is.
         If IsDBNull(Value) OrElse IsNothing(Value) OrElse (TypeOf Value Is String AndAlso Value = "") Then
@@ -13,6 +17,42 @@ Module modDB
         Else
             Return Value
         End If
+    End Function
+
+    ''' <summary>
+    ''' Creates a parameter on the command for the providers that map the CLR type through the
+    ''' generic DbType. Only the types below are mapped, and any other type throws. The value
+    ''' starts as DBNull, so a parameter left unset sends NULL.
+    ''' </summary>
+    Friend Function NewParameter(ByVal Command As Common.DbCommand, ByVal ParameterName As String, ByVal DataType As Type, ByVal Size As Short) As Common.DbParameter
+        Dim dbtType As DbType
+        Select Case DataType
+            Case GetType(String)
+                dbtType = DbType.String
+            Case GetType(Date)
+                dbtType = DbType.DateTime
+            Case GetType(Double)
+                dbtType = DbType.Double
+            Case GetType(Integer)
+                dbtType = DbType.Int32
+            Case GetType(Boolean)
+                dbtType = DbType.Boolean
+            Case GetType(Short)
+                dbtType = DbType.Int16
+            Case GetType(Byte())
+                dbtType = DbType.Binary
+            Case Else
+                Throw New ApplicationException("Invalid type passed to Parameter")
+        End Select
+
+        Dim Param As Common.DbParameter = Command.CreateParameter
+        With Param
+            .ParameterName = ParameterName
+            .DbType = dbtType
+            If Size > 0 Then .Size = Size
+            .Value = DBNull.Value
+        End With
+        Return Param
     End Function
 
     ''' <summary>
