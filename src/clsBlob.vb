@@ -29,10 +29,11 @@ Public Class clsBlob
     End Function
 
     ''' <summary>
-    ''' The Object_Type text stored for a kind.
+    ''' The Object_Type text stored for a kind: its file extension, in lower case as ExportTable
+    ''' names the files.
     ''' </summary>
     Public Shared Function ObjectName(ByVal ObjectType As enumObjectType) As String
-        Return ObjectType.ToString
+        Return ObjectType.ToString.ToLower
     End Function
 
     ''' <summary>

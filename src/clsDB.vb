@@ -969,7 +969,7 @@ Public MustInherit Class clsDB
             For Each field As String In fields
                 Dim s As String = ""
                 Select Case DatabaseType
-                    Case enumDBType.Firebird, enumDBType.MySQL, enumDBType.SQLite
+                    Case enumDBType.MySQL, enumDBType.SQLite
                         s = "ALTER TABLE {0} ADD COLUMN {1}"
                     Case enumDBType.Oracle
                         s = "ALTER TABLE {0} ADD ({1})"
@@ -991,7 +991,7 @@ Public MustInherit Class clsDB
                     Else
                         Dim s As String = ""
                         Select Case DatabaseType
-                            Case enumDBType.Firebird, enumDBType.MySQL
+                            Case enumDBType.MySQL
                                 s = "ALTER TABLE {0} DROP COLUMN {1}"
                             Case enumDBType.Oracle
                                 s = "ALTER TABLE {0} DROP ({1})"
@@ -1063,6 +1063,7 @@ Public MustInherit Class clsDB
 
                 .Prepare()
                 .ExecuteNonQuery()
+                .Dispose()
             End With
             If Not dbConnection.State = ConnectionState.Closed Then dbConnection.Close()
             RaiseProgress(100, 100, "")
@@ -1939,7 +1940,6 @@ Public MustInherit Class clsDB
                 dt = dbConnection.GetSchema("ReservedWords")
                 For Each dr As DataRow In dt.Rows
                     Dim keyword As String = "ReservedWord"
-                    If dbType = enumDBType.MySQL Then keyword = "Reserved Word"
                     ReservedWords.Add(dr.Item(keyword))
                 Next
             Catch ex As Exception
@@ -2506,7 +2506,6 @@ Public MustInherit Class clsDB
                 RecId = RecId + 1
             Loop Until tfp.EndOfData
             writer.Close()
-            If anyerrorposted Then Process.Start(rptErrorFileName)
             Try
                 tran.Commit()
             Catch ex As Exception
@@ -2522,6 +2521,7 @@ Public MustInherit Class clsDB
             UpdateRecordTimeStamp(TableName)
 
             RaiseEvent Progress(Me, 100, 100, "")
+            If anyerrorposted Then Process.Start(rptErrorFileName)
 
             Dim Elapsed As Integer = My.Computer.Clock.TickCount - starttick
             Dim recs As Integer = RecordCount - 2
@@ -2689,6 +2689,11 @@ Public MustInherit Class clsDB
         Catch ex As Exception
             LastException = ex
             Throw
+        Finally
+            Schema_Tables = Nothing
+            Schema_Columns = Nothing
+            Schema_Indexes = Nothing
+            Schema_IndexColumns = Nothing
         End Try
 
     End Function
@@ -3108,6 +3113,8 @@ Public MustInherit Class clsDB
                     Select Case DatabaseType
                         Case enumDBType.SQL_Server
                             ExecuteNonQuery("sp_RENAME '{0}','{0}2'", "WRDBTestTable")
+                        Case enumDBType.Firebird
+                            'Firebird cannot rename a table (RenameTable copies it instead), so creating and dropping it is the test
                         Case Else
                             ExecuteNonQuery("ALTER TABLE {0} RENAME TO {0}2", "WRDBTestTable")
                     End Select
@@ -3138,7 +3145,7 @@ Public MustInherit Class clsDB
                     Dim ar As List(Of String) = GetTableList()
                     If ar.Count = 0 Then Return False
                     Dim tbl As String = ar(0)
-                    ExecuteNonQuery("CREATE VIEW {0} AS (SELECT * FROM {1})", "WRDBTestView", tbl)
+                    ExecuteNonQuery("CREATE VIEW {0} AS SELECT * FROM {1}", "WRDBTestView", tbl)
                     ExecuteNonQuery("DROP VIEW {0}", "WRDBTestView")
                     Return True
                 Catch ex As Exception

@@ -107,6 +107,8 @@ Public Class clsDBFirebird
                 dbtType = FbDbType.Boolean
             Case GetType(Short)
                 dbtType = FbDbType.SmallInt
+            Case GetType(Byte())
+                dbtType = FbDbType.Binary
 
             Case Else
                 Throw New System.ApplicationException("Invalid type passed to Parameter")
@@ -132,7 +134,9 @@ Public Class clsDBFirebird
             Dim CSB As New FbConnectionStringBuilder
 
             ' Server mode uses DataSource as the host and DatabaseName as the file on that
-            ' host. Embedded mode ignores DatabaseName and needs no credentials here.
+            ' host. Embedded mode ignores DatabaseName; its credentials are not checked, but an
+            ' empty user name asks for trusted authentication, which the embedded engine refuses,
+            ' and the backup service of RepairDatabase wants a password.
             If DatabaseType = clsDB.enumDBType.Firebird Then
                 CSB.ServerType = FbServerType.Default
                 CSB.DataSource = DataSource
@@ -142,6 +146,8 @@ Public Class clsDBFirebird
             Else
                 CSB.ServerType = FbServerType.Embedded
                 CSB.Database = DataSource
+                CSB.UserID = UserName
+                CSB.Password = Password
             End If
 
             CSB.Dialect = 3 'Ensure SQL dialect 3, which requires strict double quoting, is used.
