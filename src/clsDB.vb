@@ -2398,7 +2398,7 @@ Public MustInherit Class clsDB
                                                 Else
                                                     If fieldtypes(dtIdx) Is GetType(String) Then
                                                         vals(dtIdx) = vals(dtIdx).Replace("'", "`")
-                                                        insertcmd.Parameters(statemap3(dtIdx)).Value = TestNull(Left(vals(dtIdx), insertcmd.Parameters(statemap3(dtIdx)).Size), "")
+                                                        insertcmd.Parameters(statemap3(dtIdx)).Value = TestNull(Left(vals(dtIdx), If(insertcmd.Parameters(statemap3(dtIdx)).Size > 0, insertcmd.Parameters(statemap3(dtIdx)).Size, vals(dtIdx).Length)), "")
                                                     Else
                                                         insertcmd.Parameters(statemap3(dtIdx)).Value = TestNull(vals(dtIdx), DBNull.Value)
                                                     End If

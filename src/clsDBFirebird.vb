@@ -136,7 +136,8 @@ Public Class clsDBFirebird
             ' Server mode uses DataSource as the host and DatabaseName as the file on that
             ' host. Embedded mode ignores DatabaseName; its credentials are not checked, but an
             ' empty user name asks for trusted authentication, which the embedded engine refuses,
-            ' and the backup service of RepairDatabase wants a password.
+            ' and the backup service of RepairDatabase wants a password. Embedded attachments are
+            ' not pooled: the pool's cleanup thread can hang detaching them from the engine.
             If DatabaseType = clsDB.enumDBType.Firebird Then
                 CSB.ServerType = FbServerType.Default
                 CSB.DataSource = DataSource
@@ -148,6 +149,7 @@ Public Class clsDBFirebird
                 CSB.Database = DataSource
                 CSB.UserID = UserName
                 CSB.Password = Password
+                CSB.Pooling = False
             End If
 
             CSB.Dialect = 3 'Ensure SQL dialect 3, which requires strict double quoting, is used.

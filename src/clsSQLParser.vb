@@ -136,7 +136,7 @@ Public Class clsSQLParser
                     GroupBy = ParsePhrase(TokenNum, Nothing, {"HAVING", "ORDER", "UNION"})
 
                 Case "HAVING"
-                    Having = ParsePhrase(TokenNum, Nothing, {"UNION"})
+                    Having = ParsePhrase(TokenNum, Nothing, {"ORDER", "UNION"})
 
                 Case "ORDER"
                     'Synchronize tokencounter with start of parse.
