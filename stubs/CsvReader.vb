@@ -186,10 +186,13 @@ Namespace LumenWorks.Framework.IO.Csv
             Dim Schema As New DataTable("SchemaTable")
             Schema.Columns.Add("ColumnName", GetType(String))
             Schema.Columns.Add("ColumnOrdinal", GetType(Integer))
+            Schema.Columns.Add("ColumnSize", GetType(Integer))
             Schema.Columns.Add("DataType", GetType(Type))
-            Schema.Columns.Add("AllowDBNull", GetType(Boolean))
+            For Each Flag As String In {"AllowDBNull", "IsKey", "IsUnique", "IsLong", "IsReadOnly", "IsRowVersion", "IsAutoIncrement"}
+                Schema.Columns.Add(Flag, GetType(Boolean))
+            Next
             For i As Integer = 0 To Headers.Length - 1
-                Schema.Rows.Add(Headers(i), i, GetType(String), True)
+                Schema.Rows.Add(Headers(i), i, -1, GetType(String), True, False, False, False, False, False, False)
             Next
             Return Schema
         End Function
