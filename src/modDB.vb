@@ -21,8 +21,9 @@ Module modDB
 
     ''' <summary>
     ''' Creates a parameter on the command for the providers that map the CLR type through the
-    ''' generic DbType. Only the types below are mapped, and any other type throws. The value
-    ''' starts as DBNull, so a parameter left unset sends NULL.
+    ''' generic DbType. Only the types below are mapped, and any other type throws; Byte() carries
+    ''' the objects that ImportTable reads through clsBlob. The value starts as DBNull, so a
+    ''' parameter left unset sends NULL.
     ''' </summary>
     Friend Function NewParameter(ByVal Command As Common.DbCommand, ByVal ParameterName As String, ByVal DataType As Type, ByVal Size As Short) As Common.DbParameter
         Dim dbtType As DbType
