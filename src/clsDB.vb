@@ -435,7 +435,7 @@ Public MustInherit Class clsDB
         Catch ex As Exception
             Return Nothing
         Finally
-            CloseConnection()
+            If Trans Is Nothing Then CloseConnection()
         End Try
 
     End Function

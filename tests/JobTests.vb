@@ -61,20 +61,22 @@ Public MustInherit Class JobTests
         Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO Sites VALUES ({0}, {1})", 1, db.TextString("A'1")))
         Dim Trans As Common.DbTransaction = db.BeginTransaction
         db.ExecuteNonQuery(Trans, "INSERT INTO Sites VALUES (2, 'B')")
+        Assert.Equal(1, CInt(db.ExecuteScalar(Trans, "SELECT COUNT(*) FROM Sites WHERE ID = {0}", 2)))
+        db.ExecuteNonQuery(Trans, "INSERT INTO Sites VALUES (4, 'D')")
         db.EndTransaction(Trans, clsDB.enumEndTransaction.Commit)
         Trans = db.BeginTransaction
         db.ExecuteNonQuery(Trans, "INSERT INTO Sites VALUES ({0}, 'C')", 3)
         db.EndTransaction(Trans, clsDB.enumEndTransaction.Rollback)
-        Assert.Equal(2, CInt(db.ExecuteScalar("SELECT COUNT(*) FROM Sites")))
+        Assert.Equal(3, CInt(db.ExecuteScalar("SELECT COUNT(*) FROM Sites")))
         Dim Names As New List(Of String)
         Using dr = db.ExecuteReader("SELECT NAME FROM Sites WHERE ID > {0} ORDER BY ID", 0)
             While dr.Read : Names.Add(dr.GetString(0)) : End While
         End Using
-        Assert.Equal({"A'1", "B"}, Names)
+        Assert.Equal({"A'1", "B", "D"}, Names)
 
         Dim Progress As New List(Of Long)
         AddHandler db.Progress, Sub(ByRef DB As clsDB, Value As Long, MaxValue As Long, Text As String) Progress.Add(Value)
-        Assert.Equal(2, CInt(db.ExecuteSQL(clsDB.enumSQLType.Scalar, "Counting", "SELECT MAX(ID) FROM Sites")))
+        Assert.Equal(4, CInt(db.ExecuteSQL(clsDB.enumSQLType.Scalar, "Counting", "SELECT MAX(ID) FROM Sites")))
         Assert.Equal(1, CInt(db.ExecuteSQL(clsDB.enumSQLType.NonQuery, "Updating", "UPDATE Sites SET NAME = 'Z' WHERE ID = {0}", 2)))
         Using dr As Common.DbDataReader = CType(db.ExecuteSQL(clsDB.enumSQLType.Reader, "Reading", "SELECT NAME FROM Sites WHERE ID = 2"), Common.DbDataReader)
             Assert.True(dr.Read)
