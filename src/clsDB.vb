@@ -1578,12 +1578,12 @@ Public MustInherit Class clsDB
                 'SELECT FORMAT(6.66666, '#.00')  = 6.67
                 Return String.Format("FORMAT({0},'#.{1}')", NumericFieldName, "0".PadRight(NumDecimals, "0"c))
             Case enumDBType.SQLite
-                Return String.Format("ROUND({0},2)", NumericFieldName)
+                Return String.Format("ROUND({0},{1})", NumericFieldName, NumDecimals)
             Case enumDBType.Firebird, enumDBType.Firebird_Embedded
                 'SELECT CAST(CAST(6.66666 AS DECIMAL(20,2)) AS VARCHAR(20)) = 6.67
                 Return String.Format("CAST(CAST({0} AS DECIMAL(20,{1})) AS VARCHAR(20))", NumericFieldName, NumDecimals)
             Case enumDBType.Oracle
-                Return String.Format("TRIM(TO_CHAR({0},'9999999999.{1}')", NumericFieldName, "9".PadRight(NumDecimals, "9"c))
+                Return String.Format("TRIM(TO_CHAR({0},'9999999999.{1}'))", NumericFieldName, "9".PadRight(NumDecimals, "9"c))
             Case enumDBType.MySQL
                 Return String.Format("CAST(CAST({0} AS DECIMAL(20,{1})) AS CHAR)", NumericFieldName, NumDecimals)
             Case enumDBType.SQL_Server, enumDBType.SQL_Server_CE

@@ -41,6 +41,8 @@ Public Class SqlTextTests
         Assert.Equal("CONVERT(VARCHAR(6), D, 112) AS [YYYYMM]", Provider(clsDB.enumDBType.SQL_Server).DateFormat("D", clsDB.enumDateFormat.YYYYMM))
         Assert.Equal("FORMAT(N,'#.00')", Provider(clsDB.enumDBType.Excel).NumberFormat("N", 2))
         Assert.Equal("CAST(CAST(N AS DECIMAL(20,3)) AS VARCHAR(20))", Provider(clsDB.enumDBType.Firebird_Embedded).NumberFormat("N", 3))
+        Assert.Equal("TRIM(TO_CHAR(N,'9999999999.99'))", Provider(clsDB.enumDBType.Oracle).NumberFormat("N", 2))
+        Assert.Equal("ROUND(N,3)", Provider(clsDB.enumDBType.SQLite).NumberFormat("N", 3))
         Assert.Equal("ROW_NUMBER() OVER (ORDER BY (SELECT 0))", Provider(clsDB.enumDBType.SQL_Server).RecordID)
         Assert.Equal("ROWNUM", Provider(clsDB.enumDBType.Oracle).RecordID)
         Assert.Throws(Of ApplicationException)(Function() Provider(clsDB.enumDBType.SQLite).RecordID)
