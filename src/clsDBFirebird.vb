@@ -180,6 +180,7 @@ Public Class clsDBFirebird
             End If
 
             CSB.Dialect = 3 'Ensure SQL dialect 3, which requires strict double quoting, is used.
+            CSB.Charset = "NONE" 'Single-byte characters, as the server's own tool gives: with UTF8 an index on a VARCHAR(255) exceeds the key size limit.
             FbConnection.CreateDatabase(CSB.ConnectionString)
 
             Return True
