@@ -8,21 +8,24 @@ cd "$(dirname "$0")"
 : "${WRDB_FIREBIRD_DATABASE:=/var/lib/firebird/3.0/data/wrdbtest.fdb}" "${WRDB_FIREBIRD_PASSWORD:=masterkey}"
 export WRDB_MYSQL_DATABASE WRDB_MYSQL_USER WRDB_MYSQL_PASSWORD WRDB_FIREBIRD_DATABASE WRDB_FIREBIRD_PASSWORD
 
-packages="mono-devel libmono-sqlite4.0-cil xdg-utils mariadb-server firebird3.0-server firebird3.0-utils"
+packages="mono-devel libmono-sqlite4.0-cil mariadb-server firebird3.0-server firebird3.0-utils"
 if ! dpkg -s $packages >/dev/null 2>&1; then
   apt-get update -q
   DEBIAN_FRONTEND=noninteractive apt-get install -y -q $packages
 fi
 
-# MariaDB: a new test database and a user with a password.
-pgrep -x mariadbd >/dev/null || service mariadb start
+# MariaDB: table names compared without case, as MySQL on Windows does, then a new test
+# database and a user with a password.
+printf '[mysqld]\nlower_case_table_names = 1\n' > /etc/mysql/mariadb.conf.d/60-wrdb.cnf
+pgrep -x mariadbd >/dev/null && [ "$(mysql -uroot -Nse 'SELECT @@lower_case_table_names')" = 1 ] ||
+  service mariadb restart
 mysql -uroot -e "DROP DATABASE IF EXISTS \`$WRDB_MYSQL_DATABASE\`; CREATE DATABASE \`$WRDB_MYSQL_DATABASE\`;
   CREATE USER IF NOT EXISTS '$WRDB_MYSQL_USER'@'localhost' IDENTIFIED BY '$WRDB_MYSQL_PASSWORD';
   GRANT ALL ON \`$WRDB_MYSQL_DATABASE\`.* TO '$WRDB_MYSQL_USER'@'localhost';"
 
 # Firebird: the SYSDBA password is set in the security database while the server is down, then
 # the server's own tool creates a new test database.
-fbsys=/usr/lib/x86_64-linux-gnu
+fbsys=$(dirname "$(readlink -f /usr/lib/*/libfbclient.so.2)")
 service firebird3.0 stop >/dev/null 2>&1 || true
 echo "CREATE OR ALTER USER SYSDBA PASSWORD '$WRDB_FIREBIRD_PASSWORD' USING PLUGIN Srp; COMMIT;" |
   isql-fb -q -user SYSDBA /var/lib/firebird/3.0/system/security3.fdb

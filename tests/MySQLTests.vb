@@ -36,6 +36,13 @@ Public Class MySQLTests
     End Sub
 
     <Fact>
+    Public Sub DropsALowerCaseTableByItsListedName()
+        db.CreateTable("rivers", {"NAME"}, {clsDB.enumColType.String})
+        db.DropTable(db.GetTableList.Single)
+        Assert.Empty(db.GetTableList)
+    End Sub
+
+    <Fact>
     Public Sub HasTableAndViewPermissions()
         db.CreateTable("Results", ResultsTemplate)
         Assert.True(db.HasTablePermissions)
