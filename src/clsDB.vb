@@ -2348,9 +2348,9 @@ Public MustInherit Class clsDB
                     Else
                         insertcmd.Parameters(fieldindex).Value = IIf(ismandatory2(dtIdx), "", TestNull(dc.DefaultValue, DBNull.Value))
                     End If
-                    If dc.MaxLength > 0 Then insertcmd.Parameters(fieldindex).Size = dc.MaxLength
+                    insertcmd.Parameters(fieldindex).Size = Math.Max(dc.MaxLength, 0)
                     updatecmd.Parameters(fieldindex).Value = insertcmd.Parameters(fieldindex).Value
-                    If dc.MaxLength > 0 Then updatecmd.Parameters(fieldindex).Size = dc.MaxLength
+                    updatecmd.Parameters(fieldindex).Size = Math.Max(dc.MaxLength, 0)
                     fieldindex = fieldindex + 1
                     dc = Nothing
                 Next

@@ -219,6 +219,14 @@ Public MustInherit Class JobTests
     End Sub
 
     <Fact>
+    Public Sub ImportsTextWholeWhereTheTemplateGivesNoLength()
+        Dim Template As New DataTable
+        Template.Columns.Add("RIVER", GetType(String))
+        db.ImportTable("Rivers", WriteFile(Path.Combine(Folder, "rivers.txt"), "River", "Oak", "Pine, lower"), Template)
+        Assert.Equal({"Oak", "Pine, lower"}, db.GetRecordList("Rivers", "RIVER"))
+    End Sub
+
+    <Fact>
     Public Sub ExportsATableThatImportsBack()
         db.ImportTable("Results", ImportFile(), ResultsTemplate)
         Dim ExportFile As String = Path.Combine(Folder, "export.txt")
