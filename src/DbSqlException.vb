@@ -30,14 +30,14 @@ Public Class DbSqlException
     End Sub
 
     Sub New(ByVal ErrorMsg As String, ByVal SQLString As String)
-        MyBase.New(String.Format("{0}\n\nThe SQL string was:\n\n{1}", ErrorMsg, modDB.FormatSQL(SQLString)))
+        MyBase.New(String.Format("{0}\n\nThe SQL string was:\n\n{1}".Replace("\n", vbCrLf), ErrorMsg, modDB.FormatSQL(SQLString)))
     End Sub
 
     Sub New(ByVal ErrorMsg As String, ByVal SQLString As String, ByRef ex As Exception)
         ' The SQL section is left out entirely when SQLString is empty. The inner exception's
-        ' message is always appended.
-        MyBase.New(String.Format("{0}\n\n" & IIf(SQLString = "", "", String.Format("The SQL string was:\n\n{0}\n\n", modDB.FormatSQL(SQLString))) & _
-                                 "The detailed error was:\n\n{1}", TimeoutMsg(ex) & ErrorMsg, ex.Message), ex)
+        ' message is always appended. The SQL goes in as an argument, so its braces are kept.
+        MyBase.New(String.Format(CStr("{0}\n\n" & IIf(SQLString = "", "", "The SQL string was:\n\n{2}\n\n") & _
+                                 "The detailed error was:\n\n{1}").Replace("\n", vbCrLf), TimeoutMsg(ex) & ErrorMsg, ex.Message, modDB.FormatSQL(SQLString)), ex)
     End Sub
 
     ''' <summary>
@@ -48,7 +48,7 @@ Public Class DbSqlException
         Do
             If ex.Message.ToLower.Contains("timeout") Then
                 Return "Warning! A database timeout error occurred. You can increase the command timeout setting under Project Preferences to allow longer queries to execute without error. " & _
-                    "In addition, consider adding indices to your data tables to speed up queries.\n\n"
+                    "In addition, consider adding indices to your data tables to speed up queries." & vbCrLf & vbCrLf
             End If
 
             ex = ex.InnerException

@@ -10,9 +10,10 @@ Public Class DbSqlExceptionTests
     Public Sub LaysOutTheSqlAndKeepsTheCause()
         Dim Cause As New InvalidOperationException("no such column")
         Dim ex As New DbSqlException("Query failed", "SELECT A FROM T WHERE A=1 AND B=2", Cause)
-        Assert.Equal("Query failed\n\nThe SQL string was:\n\nSELECT A" & vbLf & "  FROM T" & vbLf & "  WHERE A=1" & vbLf & "    AND B=2\n\nThe detailed error was:\n\nno such column", ex.Message)
+        Assert.Equal(("Query failed\n\nThe SQL string was:\n\nSELECT A" & vbLf & "  FROM T" & vbLf & "  WHERE A=1" & vbLf & "    AND B=2\n\nThe detailed error was:\n\nno such column").Replace("\n", vbCrLf), ex.Message)
         Assert.Same(Cause, ex.InnerException)
-        Assert.Equal("Query failed\n\nThe detailed error was:\n\nno such column", New DbSqlException("Query failed", "", Cause).Message)
+        Assert.Equal("Query failed\n\nThe detailed error was:\n\nno such column".Replace("\n", vbCrLf), New DbSqlException("Query failed", "", Cause).Message)
+        Assert.Contains("SELECT {fn UCASE(A)}" & vbLf & "  FROM T", New DbSqlException("Query failed", "SELECT {fn UCASE(A)} FROM T", Cause).Message)
     End Sub
 
     <Fact>
