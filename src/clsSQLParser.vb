@@ -86,7 +86,7 @@ Public Class clsSQLParser
         For TokenNum As Integer = 0 To SQLTokens.Length - 1
             Select Case SQLTokens(TokenNum).ToUpper
                 Case "SELECT"
-                    Fields = ParsePhrase(TokenNum, {"DISTINCT", "UNIQUE", "ALL"}, {"FROM"})
+                    Fields = ParsePhrase(TokenNum, {"DISTINCT", "UNIQUE", "ALL"}, {"FROM", "INTO"})
                     If Fields = "" Then
                         LastParseError = "Unable to parse field list."
                         Return False
@@ -94,6 +94,7 @@ Public Class clsSQLParser
 
                 Case "INTO"
                     LastParseError = "SELECT INTO queries are not supported."
+                    Return False
 
                 Case "FROM"
                     From = ParsePhrase(TokenNum, Nothing, {"WHERE", "GROUP", "HAVING", "ORDER", "UNION"})
@@ -166,8 +167,9 @@ Public Class clsSQLParser
 
         Do
             ' Advances before reading, so the keyword at the starting position is never part
-            ' of the phrase.
+            ' of the phrase; a keyword that ends the statement gives an empty phrase.
             tokenNum += 1
+            If tokenNum > SQLTokens.Length - 1 Then Return Phrase
 
             'Skip ignored token.
             For Each Token As String In ParsedIgnoredTokens

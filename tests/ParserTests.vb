@@ -37,5 +37,8 @@ Public Class ParserTests
         Assert.False(p.ParseSelect)
         Assert.Equal("Unable to parse table in FROM list: t1 x, t2 y", p.LastParseError)
         Assert.Equal({p.LastParseError}, p.ParseErrors)
+        Dim Cut As New clsSQLParser("SELECT a FROM")
+        Assert.False(Cut.ParseSelect)
+        Assert.Equal("Unable to parse FROM list.", Cut.LastParseError)
     End Sub
 End Class
