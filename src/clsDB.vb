@@ -496,9 +496,19 @@ Public MustInherit Class clsDB
     Private Function NullSQLString(ByVal SqlStringFormat As String, ByVal ParamArray Args() As String) As String
 
         Dim s As String = String.Format(SqlStringFormat, Args)
-        If s.ToUpper.Contains("WHERE ") Then
-            Dim i As Integer = s.ToUpper.LastIndexOf("WHERE ")
-            s = s.Insert(i + 6, "'A'='B' AND ")
+        'The false filter goes into the statement's own WHERE, the last one outside parentheses, and
+        'what follows it up to the next clause is bracketed so that an OR cannot get round the filter
+        Dim Outside = Function(Pos As Integer) s.Substring(0, Pos).Split("("c).Length = s.Substring(0, Pos).Split(")"c).Length
+        Dim i As Integer = s.ToUpper.LastIndexOf("WHERE ")
+        Do While i > 0 AndAlso Not Outside(i)
+            i = s.ToUpper.LastIndexOf("WHERE ", i - 1)
+        Loop
+        If i <> -1 Then
+            Dim e As Integer = s.Length
+            For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(s.Substring(i), "\s(GROUP|HAVING|ORDER|LIMIT|UNION)\s", Text.RegularExpressions.RegexOptions.IgnoreCase)
+                If Outside(i + m.Index) Then e = i + m.Index : Exit For
+            Next
+            s = s.Insert(e, ")").Insert(i + 6, "'A'='B' AND (")
         Else
             If s.ToUpper.Contains("GROUP BY ") Then
                 s = Text.RegularExpressions.Regex.Replace(s, "GROUP BY ", " WHERE 'A'='B' GROUP BY ", Text.RegularExpressions.RegexOptions.IgnoreCase)
@@ -671,7 +681,7 @@ Public MustInherit Class clsDB
 
                 RecordCount = RecordCount + 1
 
-                If sw.Elapsed.Seconds > CommandTimeout Then Throw New TimeoutException(String.Format("The command timeout setting ({0} sec) has been exceeded; either narrow your query or increase the setting.", CommandTimeout))
+                If CommandTimeout > 0 AndAlso sw.Elapsed.TotalSeconds > CommandTimeout Then Throw New TimeoutException(String.Format("The command timeout setting ({0} sec) has been exceeded; either narrow your query or increase the setting.", CommandTimeout))
 
             End While
 
@@ -1053,7 +1063,7 @@ Public MustInherit Class clsDB
             If dbConnection.State <> ConnectionState.Open Then dbConnection.Open()
 
             sqlstring = String.Format("UPDATE {0} SET CREATE_UPDATE={1} WHERE CREATE_UPDATE IS NULL", FullTableName(TableName), ParameterName("Create_Update"))
-            If WhereClause <> "" Then sqlstring = sqlstring & " AND " & WhereClause.ToUpper.Replace("WHERE ", "")
+            If WhereClause <> "" Then sqlstring = sqlstring & " AND " & Text.RegularExpressions.Regex.Replace(WhereClause, "WHERE ", "", Text.RegularExpressions.RegexOptions.IgnoreCase)
             Dim cmd As Common.DbCommand = dbConnection.CreateCommand
             With cmd
                 .CommandTimeout = 0
@@ -1414,7 +1424,7 @@ Public MustInherit Class clsDB
             CDate(DateTimeValue).Year < 1800 Then Return "NULL"
         Select Case dbType
             Case enumDBType.Paradox, enumDBType.Access, enumDBType.DBase, enumDBType.Excel, enumDBType.Text, enumDBType.CSV
-                Return String.Format("#{0:MM/dd/yyyy HH:mm:ss}#", CDate(DateTimeValue))
+                Return String.Format(Globalization.CultureInfo.InvariantCulture, "#{0:MM/dd/yyyy HH:mm:ss}#", CDate(DateTimeValue))
             Case enumDBType.SQLite
                 Return String.Format("'{0:yyyy-MM-dd HH:mm:ss}'", CDate(DateTimeValue))
             Case enumDBType.Oracle
@@ -1422,7 +1432,7 @@ Public MustInherit Class clsDB
             Case enumDBType.MySQL
                 Return String.Format("'{0:yyyy-MM-dd HH:mm:ss}'", CDate(DateTimeValue))
             Case Else
-                Return String.Format("'{0:MM/dd/yyyy HH:mm:ss}'", CDate(DateTimeValue))
+                Return String.Format(Globalization.CultureInfo.InvariantCulture, "'{0:MM/dd/yyyy HH:mm:ss}'", CDate(DateTimeValue))
         End Select
 
     End Function
@@ -1617,7 +1627,7 @@ Public MustInherit Class clsDB
             Try
                 dr = Me.ExecuteReader(sqlstring, CommandBehavior.Default)
             Catch ex As Exception
-                Return True
+                Return False
             End Try
 
             If dr Is Nothing Then Return False
@@ -2700,19 +2710,20 @@ Public MustInherit Class clsDB
 
     Public Function SaveTable(ByVal TableName As String, ByVal dt As DataTable) As Boolean
 
+        Dim tran As Common.DbTransaction = Nothing
+        Dim cmd As Common.DbCommand = Nothing
         Try
             Cancelled = False
             DropTable(TableName)
             If Not CreateTable(TableName, dt) Then Return False
             Connection.Open()
-            Dim tran As Common.DbTransaction = Connection.BeginTransaction
-            Dim cmd As Common.DbCommand = Connection.CreateCommand
+            tran = Connection.BeginTransaction
+            cmd = Connection.CreateCommand
             cmd.Transaction = tran : cmd.Connection = Connection
             For idx As Integer = 0 To dt.Rows.Count - 1
                 Dim sqlstring As New Text.StringBuilder(String.Format("INSERT INTO {0} VALUES (", FullTableName(TableName)))
                 For Each dc As DataColumn In dt.Columns
                     With dc
-                        If .ColumnName.ToUpper = "RECID" And Not IsPrimaryKeyRequired() Then Continue For
                         If Not sqlstring.ToString.EndsWith("(") Then sqlstring.Append(",")
                         If .DataType Is GetType(String) Then
                             sqlstring.Append(String.Format("'{0}'", dt.Rows(idx).Item(dc).ToString.Replace("'", "''")))
@@ -2746,7 +2757,6 @@ Public MustInherit Class clsDB
                 If cmd.ExecuteNonQuery = 0 Then Return False
                 If Cancelled Then
                     tran.Rollback() : tran.Dispose() : tran = Nothing
-                    dt.Clear() : dt.Dispose() : dt = Nothing
 
                     Return False
                 End If
@@ -2758,6 +2768,11 @@ Public MustInherit Class clsDB
         Catch ex As Exception
             LastException = ex
             Throw
+        Finally
+            'Rows are kept only when all of them went in
+            If tran IsNot Nothing Then tran.Rollback() : tran.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
+            CloseConnection()
         End Try
 
     End Function
@@ -2996,6 +3011,9 @@ Public MustInherit Class clsDB
         Catch ex As Exception
             LastException = ex
             Throw New DbSqlException("Unable to add table.", ex)
+        Finally
+            'Cleared here, as RunWorkerCompleted may wait for the thread that waits in AddTableAsync
+            IsQueryBusy = False
         End Try
 
     End Sub
@@ -3360,6 +3378,7 @@ Public MustInherit Class clsDB
         End If
 
         Dim result As Object = Nothing
+        Dim thrdException As Exception = Nothing
 
         Dim sw As New Stopwatch : sw.Start()
         Dim thrd As New Threading.Thread(New Threading.ThreadStart(Sub()
@@ -3373,13 +3392,13 @@ Public MustInherit Class clsDB
                                                                                    result = ExecuteNonQuery(SQLString, Args)
                                                                            End Select
                                                                        Catch ex As Exception
-                                                                           Throw
+                                                                           thrdException = ex
                                                                        End Try
                                                                    End Sub))
         thrd.IsBackground = True
         thrd.Start()
         RaiseProgress(0, 10, ProgressText)
-        Do While sw.Elapsed.Seconds < CommandTimeout
+        Do While CommandTimeout = 0 OrElse sw.Elapsed.TotalSeconds < CommandTimeout
             If thrd.Join(1) Then Exit Do
             RaiseProgress(-1, 10, ProgressText)
             If Cancelled Then thrd.Abort() : Exit Do
@@ -3387,6 +3406,8 @@ Public MustInherit Class clsDB
         sw.Stop()
         RaiseProgress(10, 10, ProgressText)
 
+        'An error in the thread is raised here, in the caller's thread
+        If thrdException IsNot Nothing Then Throw thrdException
         Return result
 
     End Function

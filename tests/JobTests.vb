@@ -86,7 +86,12 @@ Public MustInherit Class JobTests
 
         Assert.True(db.IsSqlValid("SELECT ID FROM Sites"))
         Assert.False(db.IsSqlValid("SELECT MISSING FROM Sites"))
+        db.IsSqlValid("UPDATE Sites SET NAME = (SELECT MAX(NAME) FROM Sites WHERE ID = 1)")
+        db.IsSqlValid("DELETE FROM Sites WHERE ID = 0 OR ID > 0")
+        Assert.Equal({"A'1", "Z", "D"}, Rows(db, "SELECT NAME FROM Sites ORDER BY ID"))
         Dim ex = Assert.Throws(Of DbSqlException)(Sub() db.ExecuteNonQuery("INSERT INTO Nowhere VALUES (1)"))
+        Assert.Contains("INSERT INTO Nowhere VALUES (1)", ex.Message)
+        ex = Assert.Throws(Of DbSqlException)(Function() db.ExecuteSQL(clsDB.enumSQLType.NonQuery, "Failing", "INSERT INTO Nowhere VALUES (1)"))
         Assert.Contains("INSERT INTO Nowhere VALUES (1)", ex.Message)
     End Sub
 
@@ -102,13 +107,19 @@ Public MustInherit Class JobTests
         Assert.Equal("Edited", db.ExecuteScalar("SELECT NAME FROM Sites WHERE ID = 1"))
 
         Dim dt As New DataTable
-        Assert.True(db.AddTable(dt, "SELECT NAME FROM Sites WHERE ID = {0}", 2))
-        Assert.Equal("B", dt.Rows(0)(0))
+        Assert.True(db.AddTable(dt, "SELECT NAME FROM Sites WHERE ID = 3 OR ID = {0}", 2))
+        Assert.Equal({"B"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
         Dim dt2 As New DataTable
         Assert.NotNull(db.AddTableAdapter(dt2, "SELECT * FROM Sites"))
         Assert.Equal(2, dt2.Rows.Count)
         Dim ds2 As New DataSet
-        Assert.NotNull(db.AddTableAsync(ds2, "Copy", "SELECT * FROM Sites"))
+        ' As from a window's thread: what the worker posts back waits until AddTableAsync returns.
+        Dim Filled = Threading.Tasks.Task.Run(Function()
+                                                  Threading.SynchronizationContext.SetSynchronizationContext(New WaitingThreadContext)
+                                                  Return db.AddTableAsync(ds2, "Copy", "SELECT * FROM Sites")
+                                              End Function)
+        Assert.True(Filled.Wait(30000))
+        Assert.NotNull(Filled.Result)
         Assert.Equal(2, ds2.Tables("Copy").Rows.Count)
         Dim Typed As New DataTable
         Assert.True(db.CreateTable(Typed, {"N", "X"}, {clsDB.enumColType.String, clsDB.enumColType.Double}, "SELECT NAME, ID FROM Sites ORDER BY ID"))
@@ -159,19 +170,27 @@ Public MustInherit Class JobTests
         Assert.False(db.TableExists("Archive"))
 
         Dim Saved As New DataTable
+        Saved.Columns.Add("RECID", GetType(Integer))
         Saved.Columns.Add("NAME", GetType(String))
         Saved.Columns.Add("AMOUNT", GetType(Double))
         Saved.Columns.Add("WHEN_MADE", GetType(Date))
         Saved.Columns.Add("DONE", GetType(Boolean))
-        Saved.Rows.Add("it's", 1.5, New Date(2020, 1, 2), True)
-        Saved.Rows.Add("b", DBNull.Value, DBNull.Value, DBNull.Value)
+        Saved.Rows.Add(1, "it's", 1.5, New Date(2020, 1, 2), True)
+        Saved.Rows.Add(2, "b", DBNull.Value, DBNull.Value, DBNull.Value)
         Assert.True(db.SaveTable("Saved", Saved))
-        Assert.Equal({"it's|1.5|2020-01-02 00:00:00|1", "b|NULL|NULL|NULL"}, Rows(db, "SELECT * FROM Saved ORDER BY NAME DESC"))
+        Assert.Equal({"1|it's|1.5|2020-01-02 00:00:00|1", "2|b|NULL|NULL|NULL"}, Rows(db, "SELECT * FROM Saved ORDER BY NAME DESC"))
+        Saved.Rows.Add(3, "c", Double.PositiveInfinity, DBNull.Value, DBNull.Value)
+        Assert.ThrowsAny(Of Exception)(Function() db.SaveTable("Saved", Saved))
+        Assert.Equal(0, db.GetRecordCount("Saved"))
 
         db.ExecuteNonQuery("CREATE VIEW Recent AS SELECT * FROM Kept")
         db.DropView("Recent")
         db.DropTable("Kept")
         Assert.False(db.ViewExists("Recent") Or db.TableExists("Kept"))
+
+        AddHandler db.Progress, Sub(ByRef DB As clsDB, Value As Long, MaxValue As Long, Text As String) DB.Cancel()
+        Assert.False(db.SaveTable("Saved", Saved))
+        Assert.Equal(3, Saved.Rows.Count)
     End Sub
 
     <Fact>
@@ -239,9 +258,20 @@ Public MustInherit Class JobTests
         Dim QueryFile As String = Path.Combine(Folder, "query.txt")
         Assert.True(db.ExportTable("Results", QueryFile, "SELECT STATION_ID, RESULT FROM Results WHERE RESULT > 2"))
         Assert.Equal({"STATION_ID	RESULT", "S2	2.25"}, File.ReadAllLines(QueryFile))
+        Assert.False(db.ExportTable("Results", Path.Combine(Folder, "failed.txt"), "SELECT MISSING FROM Results"))
 
         db.ImportTable("Again", ExportFile, ResultsTemplate)
         Assert.Equal(Rows(db, "SELECT " & ResultColumns & ", CREATE_UPDATE FROM Results ORDER BY RECID"),
                      Rows(db, "SELECT " & ResultColumns & ", CREATE_UPDATE FROM Again ORDER BY RECID"))
     End Sub
+
+    ''' <summary>
+    ''' The context of a window's thread while it waits: nothing posted to it runs.
+    ''' </summary>
+    Private Class WaitingThreadContext
+        Inherits Threading.SynchronizationContext
+
+        Public Overrides Sub Post(ByVal Callback As Threading.SendOrPostCallback, ByVal State As Object)
+        End Sub
+    End Class
 End Class

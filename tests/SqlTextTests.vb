@@ -18,6 +18,14 @@ Public Class SqlTextTests
         Assert.Equal("TIMESTAMP '2024-03-05 13:04:05'", Provider(clsDB.enumDBType.Oracle).DateTime(Stamp))
         Assert.Equal("'03/05/2024 13:04:05'", Provider(clsDB.enumDBType.SQL_Server).DateTime(Stamp))
         Assert.Equal("NULL", Provider(clsDB.enumDBType.SQLite).DateTime(New Date(1700, 1, 1)))
+        Dim Culture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("#03/05/2024 13:04:05#", Provider(clsDB.enumDBType.Excel).DateTime(Stamp))
+            Assert.Equal("'03/05/2024 13:04:05'", Provider(clsDB.enumDBType.Firebird).DateTime(Stamp))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
         Dim Sql As clsDB = Provider(clsDB.enumDBType.MySQL)
         Assert.Equal("'it''s'", Sql.TextString("it's"))
         Assert.Equal("'ab'", Sql.TextString("abc", 2))
