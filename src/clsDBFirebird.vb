@@ -170,7 +170,7 @@ Public Class clsDBFirebird
 
             If DatabaseType = clsDB.enumDBType.Firebird Then
                 ' This is thrown inside the Try, so the handler below turns it into a False
-                ' return.
+                ' return, with the reason kept in LastException.
                 Throw New DbSqlException("Firebird does not include a means to perform database creation on a remote server. This function is provided by the database administrator using separate tools such as IBExpert.")
             Else
                 CSB.ServerType = FbServerType.Embedded
@@ -185,6 +185,7 @@ Public Class clsDBFirebird
 
             Return True
         Catch ex As Exception
+            LastException = ex
             Return False
         End Try
     End Function

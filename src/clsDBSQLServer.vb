@@ -114,10 +114,14 @@ Public Class clsDBSQLServer
 	Public Overrides Function CreateDatabase(ByRef DatabaseName As String) As Boolean
 		Dim csb As SqlConnectionStringBuilder = New SqlConnectionStringBuilder()
 		csb.DataSource = DataSource
-		' Connects to master because the new database does not exist yet. This always uses
-		' integrated security, whatever UserName holds.
+		' Connects to master because the new database does not exist yet, with the same login as
+		' CreateConnection.
 		csb.InitialCatalog = "master"
-		csb.IntegratedSecurity = True
+		csb.IntegratedSecurity = UserName = ""
+		If Not csb.IntegratedSecurity Then
+			csb.UserID = UserName
+			csb.Password = Password
+		End If
 		Dim Conn As SqlConnection = New SqlConnection(csb.ConnectionString)
 		' The name is bracket-quoted with ] doubled, so a]b becomes [a]]b].
 		Dim cmd As SqlCommand = New SqlCommand("CREATE DATABASE [" & Replace(DatabaseName, "]", "]]") & "]", Conn)
@@ -406,6 +410,16 @@ Public Class clsDBSQLServer
 			Cancelled = False
 			TableName = GetValidTableName(TableName)
 			If TableName = "" Then Return False
+			' The file is checked before the table is created or cleared, so a missing file or
+			' one with only a header leaves an existing table as it was.
+			If Not My.Computer.FileSystem.FileExists(ImportFileName) Then Return Nothing
+			sr = New StreamReader(ImportFileName)
+			sr.ReadLine()
+			If sr.EndOfStream And TableExists(TableName) Then
+				sr.Close()
+				Return True
+			End If
+			sr.Close()
 			If Not Append_Update Then
 				If Not TableExists(TableName) Then
 					If CreateTable(TableName, dtTemplate) Then
@@ -427,18 +441,6 @@ Public Class clsDBSQLServer
 			RaiseProgress(0, 100, String.Format("Importing data into {0}", TableName))
 
 
-			' This check runs after the table has been created or cleared, so a missing file
-			' returns False with an existing table already emptied.
-			If Not My.Computer.FileSystem.FileExists(ImportFileName) Then Return Nothing
-			sr = New StreamReader(ImportFileName)
-
-
-			sr.ReadLine()
-			If sr.EndOfStream And TableExists(TableName) Then
-				sr.Close()
-				Return True
-			End If
-			sr.Close()
 			sr = New StreamReader(ImportFileName)
 			' Arguments: header row present, tab delimiter, " as quote and escape, # for comments,
 			' all values trimmed, 4096-character buffer. Missing fields become null; a parse error
@@ -523,7 +525,7 @@ Public Class clsDBSQLServer
 
 
 			For Each ColName In GetColumnList(TableName)
-				sqlBC.AddColumnMapping(dt.Columns.IndexOf(RemoveBrackets(ColName)), GetColumnList(TableName).IndexOf(ColName))
+				If dt.Columns.Contains(RemoveBrackets(ColName)) Then sqlBC.AddColumnMapping(dt.Columns.IndexOf(RemoveBrackets(ColName)), GetColumnList(TableName).IndexOf(ColName))
 			Next
 
 
@@ -555,12 +557,21 @@ Public Class clsDBSQLServer
 		Dim csv As CsvReader = Nothing
 		Dim sqlBC As SqlBulkCopy = Nothing
         Dim dt As DataTable = Nothing
+        Dim CurrentThreadCulture As String = My.Application.Culture.Name
         Try
             RaiseProgress(0, 100, String.Format("Importing data into {0}", TableName))
             Dim TickCount As Integer = My.Computer.Clock.TickCount
 			Cancelled = False
 			TableName = GetValidTableName(TableName)
 			If TableName = "" Then Return False
+			' The file is checked before the table is created or cleared.
+			If Not My.Computer.FileSystem.FileExists(ImportFileName) Then Return Nothing
+			sr = New StreamReader(ImportFileName)
+
+			csv = New CsvReader(sr, True, vbTab(0), """"c, """"c, "#"c, ValueTrimmingOptions.All, 4096, Nothing)
+			csv.MissingFieldAction = MissingFieldAction.ReplaceByNull
+			csv.DefaultParseErrorAction = ParseErrorAction.ThrowException
+			If csv.EndOfStream Then Return True
 			If Not Append_Update Then
 				If Not TableExists(TableName) Then
 					If CreateTable(TableName, dtTemplate) Then
@@ -587,14 +598,6 @@ Public Class clsDBSQLServer
 			End If
 
 
-			' The table has already been created or cleared when this check fails.
-			If Not My.Computer.FileSystem.FileExists(ImportFileName) Then Return Nothing
-			sr = New StreamReader(ImportFileName)
-
-			csv = New CsvReader(sr, True, vbTab(0), """"c, """"c, "#"c, ValueTrimmingOptions.All, 4096, Nothing)
-			csv.MissingFieldAction = MissingFieldAction.ReplaceByNull
-			csv.DefaultParseErrorAction = ParseErrorAction.ThrowException
-			If csv.EndOfStream Then Return True
 
 			dt = New DataTable(TableName)
 
@@ -627,11 +630,15 @@ Public Class clsDBSQLServer
 
 
             ' Each destination column is mapped from the file column with the same name once
-            ' brackets are removed, so the order of columns in the file does not matter.
+            ' brackets are removed, so the order of columns in the file does not matter; a
+            ' column that the file lacks is left to its default.
             For Each ColName In GetColumnList(TableName)
-                sqlBC.AddColumnMapping(dt.Columns.IndexOf(RemoveBrackets(ColName)), GetColumnList(TableName).IndexOf(ColName))
+                If dt.Columns.Contains(RemoveBrackets(ColName)) Then sqlBC.AddColumnMapping(dt.Columns.IndexOf(RemoveBrackets(ColName)), GetColumnList(TableName).IndexOf(ColName))
             Next
 
+            ' Every batch is converted under the invariant culture; the previous culture is put
+            ' back in Finally.
+            My.Application.ChangeCulture(System.Globalization.CultureInfo.InvariantCulture.Name)
             Dim LineNumber As Integer = 0
             Dim LastUpdate As DateTime = Now
             Do While csv.ReadNextRecord
@@ -645,7 +652,7 @@ Public Class clsDBSQLServer
                             ' Unrecognised yes/no text becomes NULL here, whereas the TFP and CSV
                             ' routines store False.
                             If lstDataTypes(x) Is GetType(Boolean) Then
-                                Select Case csv.Item(x).ToUpper
+                                Select Case UCase(csv.Item(x))
                                     Case "0", "F", "FALSE"
                                         dr(x) = "False"
                                     Case "1", "T", "TRUE"
@@ -654,10 +661,10 @@ Public Class clsDBSQLServer
                                         dr(x) = DBNull.Value
                                 End Select
                             Else
-                                ' Blank or whitespace-only values become NULL; other values are
-                                ' passed as text and converted by the bulk copy to the destination
+                                ' Blank, whitespace-only and missing values become NULL; other values
+                                ' are passed as text and converted by the bulk copy to the destination
                                 ' column types.
-                                If csv.Item(x).Trim = "" Then
+                                If Trim(csv.Item(x)) = "" Then
                                     dr(x) = DBNull.Value
                                 Else
                                     dr(x) = csv.Item(x)
@@ -681,14 +688,8 @@ Public Class clsDBSQLServer
                     LineNumber += 1
                 End With
             Loop
-            ' Only this final batch is converted under the invariant culture; batches written
-            ' inside the loop use the current culture. The previous culture is put back
-            ' afterwards.
-            Dim CurrentThreadCulture As String = My.Application.Culture.Name
-            My.Application.ChangeCulture(System.Globalization.CultureInfo.InvariantCulture.Name)
             sqlBC.WriteToServer(dt)
             sqlBC.Close()
-            My.Application.ChangeCulture(CurrentThreadCulture)
 
             sr.Close() : sr.Dispose()  'Dispose of the StreamReader
             dbConnection.Close()  'Close the connection to the server
@@ -700,8 +701,9 @@ Public Class clsDBSQLServer
         Catch ex As Exception
             Throw
         Finally
-            ' Runs on success, failure and early return: the connection is always closed and
-            ' progress always ends at 100.
+            ' Runs on success, failure and early return: the culture is put back, the connection
+            ' is always closed and progress always ends at 100.
+            My.Application.ChangeCulture(CurrentThreadCulture)
             If dt IsNot Nothing Then dt.Dispose()
             If trans IsNot Nothing Then trans.Dispose()
             trans = Nothing

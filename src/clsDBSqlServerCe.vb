@@ -96,8 +96,9 @@ Public Class clsDBSQLServerCE
         cs.DataSource = Me.DataSource
         cs.Password = Me.Password
         Try
-            Dim en As New SqlCeEngine(cs.ConnectionString)
-            en.CreateDatabase()
+            Using en As New SqlCeEngine(cs.ConnectionString)
+                en.CreateDatabase()
+            End Using
             Return True
         Catch ex As Exception
             Throw New ApplicationException("Unable to create SQL Server CE database: " & DatabaseName, ex)
