@@ -2131,16 +2131,16 @@ Public MustInherit Class clsDB
                 If Schema_Views Is Nothing Then Schema_Views = dbConnection.GetSchema("Views", {dbDatabaseName})
             End If
 
-            Dim theColumn As String = ""
+            Dim NameColumn As String = ""
             Select Case dbType
                 Case enumDBType.Oracle, enumDBType.Firebird, enumDBType.Firebird_Embedded
-                    theColumn = "View_Name"
+                    NameColumn = "View_Name"
                 Case Else
-                    theColumn = "Table_Name"
+                    NameColumn = "Table_Name"
             End Select
             Dim ar As New List(Of String)
             For Each row As DataRow In Schema_Views.Rows
-                Dim ViewName As String = CStr(row.Item(theColumn))
+                Dim ViewName As String = CStr(row.Item(NameColumn))
                 ar.Add(Proper(ViewName))
             Next
 
@@ -2250,37 +2250,37 @@ Public MustInherit Class clsDB
             Next
 
             Dim ObjectTypePos As Integer = -1
-            Dim FindObjectValue As Integer = -1
+            Dim ObjectValuePos As Integer = -1
             For Each strval As String In TableFields
                 If String.Equals(strval, "Object_Type", StringComparison.OrdinalIgnoreCase) Then ObjectTypePos = TableFields.IndexOf(strval)
-                If String.Equals(strval, "Object_Value", StringComparison.OrdinalIgnoreCase) Then FindObjectValue = TableFields.IndexOf(strval)
+                If String.Equals(strval, "Object_Value", StringComparison.OrdinalIgnoreCase) Then ObjectValuePos = TableFields.IndexOf(strval)
             Next
 
-            Dim statemap(FieldNameList.Count - 1) As Integer
+            Dim FieldTemplateIndex(FieldNameList.Count - 1) As Integer
 
             Dim ismandatory(FieldNameList.Count - 1) As Boolean
             Dim fieldtypes(FieldNameList.Count - 1) As Type
-            For i As Integer = 0 To statemap.Length - 1
-                statemap(i) = TableFields.IndexOf(GetValidObjectName(FieldNameList(i)))
-                If statemap(i) <> -1 Then
-                    ismandatory(i) = IsPrimaryKey(dtTemplate, statemap(i))
-                    fieldtypes(i) = dtTemplate.Columns(statemap(i)).DataType
+            For i As Integer = 0 To FieldTemplateIndex.Length - 1
+                FieldTemplateIndex(i) = TableFields.IndexOf(GetValidObjectName(FieldNameList(i)))
+                If FieldTemplateIndex(i) <> -1 Then
+                    ismandatory(i) = IsPrimaryKey(dtTemplate, FieldTemplateIndex(i))
+                    fieldtypes(i) = dtTemplate.Columns(FieldTemplateIndex(i)).DataType
                 End If
             Next
 
-            Dim statemap2(ImportFields.Count - 1) As Integer
-            Dim ismandatory2(ImportFields.Count - 1) As Boolean
-            For i As Integer = 0 To statemap2.Length - 1
-                statemap2(i) = TableFields.IndexOf(GetValidObjectName(ImportFields(i)))
-                If statemap2(i) = -1 Then
+            Dim ColumnTemplateIndex(ImportFields.Count - 1) As Integer
+            Dim ColumnIsMandatory(ImportFields.Count - 1) As Boolean
+            For i As Integer = 0 To ColumnTemplateIndex.Length - 1
+                ColumnTemplateIndex(i) = TableFields.IndexOf(GetValidObjectName(ImportFields(i)))
+                If ColumnTemplateIndex(i) = -1 Then
                     'Table field is not present in the template table
                     Throw New ApplicationException(String.Format("An invalid field name ({0}) was found in the import file ({1}); import operation was aborted.", ImportFields(i), TableName))
                 End If
             Next
 
-            Dim statemap3(FieldNameList.Count - 1) As Integer
-            For i As Integer = 0 To statemap3.Length - 1
-                If FieldNameList(i) = "RECID" Then statemap3(i) = -1 Else statemap3(i) = ImportFields.IndexOf(GetValidObjectName(FieldNameList(i)))
+            Dim FieldColumnIndex(FieldNameList.Count - 1) As Integer
+            For i As Integer = 0 To FieldColumnIndex.Length - 1
+                If FieldNameList(i) = "RECID" Then FieldColumnIndex(i) = -1 Else FieldColumnIndex(i) = ImportFields.IndexOf(GetValidObjectName(FieldNameList(i)))
             Next
 
             If dbConnection.State <> ConnectionState.Open Then dbConnection.Open()
@@ -2297,7 +2297,7 @@ Public MustInherit Class clsDB
             Dim CheckParameters As New List(Of Common.DbParameter)
 
             For dtIdx As Integer = 0 To ImportFields.Count - 1
-                Dim dc As DataColumn = dtTemplate.Columns(statemap2(dtIdx))
+                Dim dc As DataColumn = dtTemplate.Columns(ColumnTemplateIndex(dtIdx))
                 Dim parm As String = ParameterName(dc.ColumnName).ToUpper
                 insertcmd.Parameters.Add(Parameter(insertcmd, parm, dc.DataType, dc.MaxLength))
                 updatecmd.Parameters.Add(Parameter(updatecmd, parm, dc.DataType, dc.MaxLength))
@@ -2352,11 +2352,11 @@ Public MustInherit Class clsDB
 
                 Dim fieldindex As Integer = 0
                 For dtIdx As Integer = 0 To ImportFields.Count - 1
-                    Dim dc As DataColumn = dtTemplate.Columns(statemap2(dtIdx))
+                    Dim dc As DataColumn = dtTemplate.Columns(ColumnTemplateIndex(dtIdx))
                     If dc.ColumnName.ToUpper = "RECID" Then
                         insertcmd.Parameters(fieldindex).Value = RecId
                     Else
-                        insertcmd.Parameters(fieldindex).Value = IIf(ismandatory2(dtIdx), "", TestNull(dc.DefaultValue, DBNull.Value))
+                        insertcmd.Parameters(fieldindex).Value = IIf(ColumnIsMandatory(dtIdx), "", TestNull(dc.DefaultValue, DBNull.Value))
                     End If
                     insertcmd.Parameters(fieldindex).Size = Math.Max(dc.MaxLength, 0)
                     updatecmd.Parameters(fieldindex).Value = insertcmd.Parameters(fieldindex).Value
@@ -2373,16 +2373,16 @@ Public MustInherit Class clsDB
                     Dim FilledInWhereClause As Boolean = False
                     Dim dtDateTime As Date = Nothing
                     For dtIdx As Integer = 0 To vals.Length - 1
-                        If statemap3(dtIdx) <> -1 Then
+                        If FieldColumnIndex(dtIdx) <> -1 Then
                             If (vals(dtIdx) = "" AndAlso Not ismandatory(dtIdx)) OrElse String.Equals(vals(dtIdx).ToUpper, "<NULL>", StringComparison.OrdinalIgnoreCase) Then
-                                insertcmd.Parameters(statemap3(dtIdx)).Value = DBNull.Value
+                                insertcmd.Parameters(FieldColumnIndex(dtIdx)).Value = DBNull.Value
                             Else
                                 If fieldtypes(dtIdx) Is GetType(Date) Then
                                     Dim dval As Date = Nothing
                                     If Date.TryParse(vals(dtIdx), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dval) Then
-                                        insertcmd.Parameters(statemap3(dtIdx)).Value = dval
+                                        insertcmd.Parameters(FieldColumnIndex(dtIdx)).Value = dval
                                     Else
-                                        insertcmd.Parameters(statemap3(dtIdx)).Value = DBNull.Value
+                                        insertcmd.Parameters(FieldColumnIndex(dtIdx)).Value = DBNull.Value
                                     End If
                                 Else
                                     If fieldtypes(dtIdx) Is GetType(Boolean) Then
@@ -2395,22 +2395,22 @@ Public MustInherit Class clsDB
                                                 vals(dtIdx) = "False" 'SQL server does not take empty or <NULL> so set it to false
                                             End If
                                         End If
-                                        insertcmd.Parameters(statemap3(dtIdx)).Value = TestNull(CBool(vals(dtIdx)), DBNull.Value)
+                                        insertcmd.Parameters(FieldColumnIndex(dtIdx)).Value = TestNull(CBool(vals(dtIdx)), DBNull.Value)
                                     Else
                                         If fieldtypes(dtIdx) Is GetType(Integer) Then
-                                            insertcmd.Parameters(statemap3(dtIdx)).Value = TestNull(Integer.Parse(vals(dtIdx), System.Globalization.CultureInfo.InvariantCulture), DBNull.Value)
+                                            insertcmd.Parameters(FieldColumnIndex(dtIdx)).Value = TestNull(Integer.Parse(vals(dtIdx), System.Globalization.CultureInfo.InvariantCulture), DBNull.Value)
                                         Else
                                             If fieldtypes(dtIdx) Is GetType(Double) Then
-                                                insertcmd.Parameters(statemap3(dtIdx)).Value = TestNull([Double].Parse(vals(dtIdx), System.Globalization.CultureInfo.InvariantCulture), DBNull.Value)
+                                                insertcmd.Parameters(FieldColumnIndex(dtIdx)).Value = TestNull([Double].Parse(vals(dtIdx), System.Globalization.CultureInfo.InvariantCulture), DBNull.Value)
                                             Else
                                                 If fieldtypes(dtIdx) Is GetType(Single) Then
-                                                    insertcmd.Parameters(statemap3(dtIdx)).Value = TestNull([Single].Parse(vals(dtIdx), System.Globalization.CultureInfo.InvariantCulture), DBNull.Value)
+                                                    insertcmd.Parameters(FieldColumnIndex(dtIdx)).Value = TestNull([Single].Parse(vals(dtIdx), System.Globalization.CultureInfo.InvariantCulture), DBNull.Value)
                                                 Else
                                                     If fieldtypes(dtIdx) Is GetType(String) Then
                                                         vals(dtIdx) = vals(dtIdx).Replace("'", "`")
-                                                        insertcmd.Parameters(statemap3(dtIdx)).Value = TestNull(Left(vals(dtIdx), If(insertcmd.Parameters(statemap3(dtIdx)).Size > 0, insertcmd.Parameters(statemap3(dtIdx)).Size, vals(dtIdx).Length)), "")
+                                                        insertcmd.Parameters(FieldColumnIndex(dtIdx)).Value = TestNull(Left(vals(dtIdx), If(insertcmd.Parameters(FieldColumnIndex(dtIdx)).Size > 0, insertcmd.Parameters(FieldColumnIndex(dtIdx)).Size, vals(dtIdx).Length)), "")
                                                     Else
-                                                        insertcmd.Parameters(statemap3(dtIdx)).Value = TestNull(vals(dtIdx), DBNull.Value)
+                                                        insertcmd.Parameters(FieldColumnIndex(dtIdx)).Value = TestNull(vals(dtIdx), DBNull.Value)
                                                     End If
                                                 End If
                                             End If
@@ -2418,16 +2418,16 @@ Public MustInherit Class clsDB
                                     End If
                                 End If
                             End If
-                            updatecmd.Parameters(statemap3(dtIdx)).Value = insertcmd.Parameters(statemap3(dtIdx)).Value
+                            updatecmd.Parameters(FieldColumnIndex(dtIdx)).Value = insertcmd.Parameters(FieldColumnIndex(dtIdx)).Value
                             If ismandatory(dtIdx) Then
-                                WhereParameters.Add(updatecmd.Parameters(statemap3(dtIdx)))
-                                CheckParameters.Add(updatecmd.Parameters(statemap3(dtIdx)))
+                                WhereParameters.Add(updatecmd.Parameters(FieldColumnIndex(dtIdx)))
+                                CheckParameters.Add(updatecmd.Parameters(FieldColumnIndex(dtIdx)))
                                 FilledInWhereClause = True
                             End If
                         End If
                     Next
 
-                    If ObjectTypePos <> -1 And FindObjectValue <> -1 Then
+                    If ObjectTypePos <> -1 And ObjectValuePos <> -1 Then
 
                         Dim obtype As String = CStr(TestNull(insertcmd.Parameters(ObjectTypePos).Value, ""))
                         Dim datatype As clsBlob.enumObjectType = clsBlob.ObjectType(obtype)
@@ -2436,10 +2436,10 @@ Public MustInherit Class clsDB
                         Dim blob As Byte() = clsBlob.LoadBlob(datatype, fname, dtDateTime, datasize)
                         If blob IsNot Nothing Then
                             insertcmd.Parameters(ObjectTypePos).Value = clsBlob.ObjectName(datatype)
-                            insertcmd.Parameters(FindObjectValue).Value = blob
+                            insertcmd.Parameters(ObjectValuePos).Value = blob
                         Else
                             insertcmd.Parameters(ObjectTypePos).Value = DBNull.Value
-                            insertcmd.Parameters(FindObjectValue).Value = DBNull.Value
+                            insertcmd.Parameters(ObjectValuePos).Value = DBNull.Value
                         End If
 
                     End If

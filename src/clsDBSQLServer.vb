@@ -63,26 +63,26 @@ Public Class clsDBSQLServer
 	''' </summary>
 	Public Overrides Function Parameter(ByRef Command As System.Data.Common.DbCommand, ByVal ParameterName As String, ByVal DataType As System.Type, Optional ByVal Size As Short = 0) As System.Data.Common.DbParameter
 		If Connection Is Nothing Then Return Nothing
-		Dim DT As SqlDbType
+		Dim dbtType As SqlDbType
         If DataType Is GetType(String) Then
-            DT = SqlDbType.VarChar
+            dbtType = SqlDbType.VarChar
         ElseIf DataType Is GetType(DateTime) Then
-            DT = SqlDbType.DateTime
+            dbtType = SqlDbType.DateTime
         ElseIf DataType Is GetType(Double) Then
-            DT = SqlDbType.Float
+            dbtType = SqlDbType.Float
         ElseIf DataType Is GetType(Integer) Then
-            DT = SqlDbType.Int
+            dbtType = SqlDbType.Int
         ElseIf DataType Is GetType(Boolean) Then
-            DT = SqlDbType.Bit
+            dbtType = SqlDbType.Bit
         ElseIf DataType Is GetType(Short) Then
-            DT = SqlDbType.SmallInt
+            dbtType = SqlDbType.SmallInt
         Else
             Throw New ApplicationException("Invalid type passed to Parameter")
         End If
 		Dim p As SqlClient.SqlParameter = CType(Command.CreateParameter(), SqlClient.SqlParameter)
 		With p
 			.ParameterName = ParameterName
-			.SqlDbType = DT
+			.SqlDbType = dbtType
 			If Size > 0 Then
 				.Size = Size
 			End If
@@ -244,8 +244,8 @@ Public Class clsDBSQLServer
 
 			' Maps each file column to its template column index, or -1 when the template has no
 			' such column; those file columns are ignored.
-			Dim astrLookupIndex(fields.Count - 1) As Integer
-			Dim alngLookupMaxLength(fields.Count - 1) As Integer
+			Dim aintLookupIndex(fields.Count - 1) As Integer
+			Dim aintLookupMaxLength(fields.Count - 1) As Integer
 			Dim lstColumnsFromTemplate As New List(Of String)
 			Dim lstPKsFromTemplate As New List(Of String)
 			For c As Short = 0 To dtTemplate.Columns.Count - 1
@@ -258,12 +258,12 @@ Public Class clsDBSQLServer
 			Next
 			Dim aIsPK(fields.Count - 1) As Boolean
 			Dim aType(fields.Count - 1) As Type
-			For k As Integer = 0 To astrLookupIndex.Length - 1
-				astrLookupIndex(k) = lstColumnsFromTemplate.IndexOf(GetValidObjectName(fields(k)))
-				If astrLookupIndex(k) <> -1 Then
-					aIsPK(k) = IsPrimaryKey(dtTemplate, astrLookupIndex(k))
-					aType(k) = dtTemplate.Columns(astrLookupIndex(k)).DataType
-					alngLookupMaxLength(k) = dtTemplate.Columns(astrLookupIndex(k)).MaxLength
+			For k As Integer = 0 To aintLookupIndex.Length - 1
+				aintLookupIndex(k) = lstColumnsFromTemplate.IndexOf(GetValidObjectName(fields(k)))
+				If aintLookupIndex(k) <> -1 Then
+					aIsPK(k) = IsPrimaryKey(dtTemplate, aintLookupIndex(k))
+					aType(k) = dtTemplate.Columns(aintLookupIndex(k)).DataType
+					aintLookupMaxLength(k) = dtTemplate.Columns(aintLookupIndex(k)).MaxLength
 				End If
 			Next
 
@@ -299,7 +299,7 @@ Public Class clsDBSQLServer
 					For j = 0 To inLine.Length - 1
 						Dim fldIn As String = fields(j)
 						'...and check to see if there is a corresponding column in the template table
-						If astrLookupIndex(j) <> -1 Then
+						If aintLookupIndex(j) <> -1 Then
 							' An empty value becomes NULL unless the column is a primary key. The
 							' literal <NULL> becomes NULL in any letter case.
 							If (inLine(j) = "" AndAlso Not aIsPK(j)) OrElse String.Equals(inLine(j).ToUpper, "<NULL>", StringComparison.OrdinalIgnoreCase) Then
@@ -308,7 +308,7 @@ Public Class clsDBSQLServer
 								' Single quotes are replaced with backticks, and text is cut to
 								' the template column's MaxLength.
 								inLine(j) = inLine(j).Replace("'", "`")
-								dr(fldIn) = TestNull(Left(inLine(j), alngLookupMaxLength(j)), "")
+								dr(fldIn) = TestNull(Left(inLine(j), aintLookupMaxLength(j)), "")
 							ElseIf aType(j) Is GetType(Double) Then
 								' The invariant culture expects "." as the decimal point. A parse
 								' failure sends the whole line to the error log.
@@ -605,7 +605,7 @@ Public Class clsDBSQLServer
 			' for each file column, or String when the template lacks it.
 			Dim intFieldCount As Integer = csv.FieldCount
             Dim strFieldHeaders() As String = csv.GetFieldHeaders
-            Dim intRecID As Integer = -1
+            Dim intRecIDColumn As Integer = -1
             Dim lstDataTypes As New List(Of System.Type)
 			For x As Integer = 0 To intFieldCount - 1
 				dt.Columns.Add(strFieldHeaders(x))
@@ -616,11 +616,11 @@ Public Class clsDBSQLServer
                 End If
 			Next
             If dtTemplate.Columns.Contains("RECID") Then
-                ' intRecID stays -1 when the file has its own RECID column, so those file values
+                ' intRecIDColumn stays -1 when the file has its own RECID column, so those file values
                 ' are copied instead of being numbered.
                 If Not dt.Columns.Contains("RECID") Then
                     dt.Columns.Add("RECID", GetType(Integer))
-                    intRecID = dt.Columns.IndexOf("RECID")
+                    intRecIDColumn = dt.Columns.IndexOf("RECID")
                 End If
             End If
 
@@ -645,7 +645,7 @@ Public Class clsDBSQLServer
                 With dt
                     Dim dr As DataRow = .NewRow
                     For x As Integer = 0 To dt.Columns.Count - 1
-                        If x = intRecID Then
+                        If x = intRecIDColumn Then
                             dr(x) = RecordNumber
                             RecordNumber += 1
                         Else

@@ -29,26 +29,26 @@ Public Class clsDBSQLServerCE
 
         If Me.Connection Is Nothing Then Return Nothing
 
-        Dim DbType As System.Data.SqlDbType
+        Dim dbtType As System.Data.SqlDbType
         If DataType Is GetType(String) Then
-            DbType = SqlDbType.NVarChar
+            dbtType = SqlDbType.NVarChar
         ElseIf DataType Is GetType(Date) Then
-            DbType = SqlDbType.DateTime
+            dbtType = SqlDbType.DateTime
         ElseIf DataType Is GetType(Double) Then
-            DbType = SqlDbType.Float
+            dbtType = SqlDbType.Float
         ElseIf DataType Is GetType(Integer) Then
-            DbType = SqlDbType.Int
+            dbtType = SqlDbType.Int
         ElseIf DataType Is GetType(Boolean) Then
-            DbType = SqlDbType.Bit
+            dbtType = SqlDbType.Bit
         ElseIf DataType Is GetType(Short) Then
-            DbType = SqlDbType.SmallInt
+            dbtType = SqlDbType.SmallInt
         Else
             Throw New ApplicationException("Invalid type passed to Parameter")
         End If
         Parameter = Command.CreateParameter
         With CType(Parameter, SqlCeParameter)
             .ParameterName = ParameterName
-            .SqlDbType = DbType
+            .SqlDbType = dbtType
             ' A zero size leaves the provider default in place.
             If Size > 0 Then .Size = Size
             .Value = System.DBNull.Value
