@@ -244,7 +244,6 @@ Public MustInherit Class clsDB
         If Not OpenConnection() Then
             Return 0
         End If
-        Dim sw As New Stopwatch : sw.Start()
 
         Dim cmd As Common.DbCommand = dbConnection.CreateCommand
         If SqlString.Contains("JOIN") Then
@@ -293,8 +292,7 @@ Public MustInherit Class clsDB
         'Executes an SQL string without returning a reader, rowcount is
         'returned, -2 if an error occurred
 
-        Dim SqlString As String = String.Format(SqlStringFormat, Args)
-        Return Me.ExecuteNonQuery(SqlString)
+        Return Me.ExecuteNonQuery(String.Format(SqlStringFormat, Args))
 
     End Function
 
@@ -344,8 +342,6 @@ Public MustInherit Class clsDB
         Dim cmd As Common.DbCommand = dbConnection.CreateCommand()
         LastException = Nothing
 
-        Dim sw As New Stopwatch : sw.Start()
-
         With cmd
             If Trans IsNot Nothing Then .Transaction = Trans
             .CommandText = SqlString.Replace("\n", vbCr)
@@ -387,8 +383,7 @@ Public MustInherit Class clsDB
 
     Public Overloads Function ExecuteReader(ByVal SqlStringFormat As String, ByVal ParamArray Args() As Object) As Common.DbDataReader
 
-        Dim SqlString As String = String.Format(SqlStringFormat, Args)
-        Return Me.ExecuteReader(SqlString, CommandBehavior.Default)
+        Return Me.ExecuteReader(String.Format(SqlStringFormat, Args), CommandBehavior.Default)
 
     End Function
 
@@ -402,8 +397,6 @@ Public MustInherit Class clsDB
 
             Dim cmd As Common.DbCommand = dbConnection.CreateCommand()
             LastException = Nothing
-
-            Dim sw As New Stopwatch : sw.Start()
 
             With cmd
                 .CommandText = SqlString.Replace("\n", vbCr)
@@ -456,8 +449,7 @@ Public MustInherit Class clsDB
 
     Public Overloads Function ExecuteScalar(ByVal SqlStringFormat As String, ByVal ParamArray Args() As Object) As Object
 
-        Dim SqlString As String = String.Format(SqlStringFormat, Args)
-        Return Me.ExecuteScalar(SqlString)
+        Return Me.ExecuteScalar(String.Format(SqlStringFormat, Args))
 
     End Function
 
@@ -488,8 +480,7 @@ Public MustInherit Class clsDB
 
     Public Overloads Function IsSqlValid(ByVal SqlStringFormat As String, ByVal ParamArray Args() As Object) As Boolean
 
-        Dim SqlString As String = String.Format(SqlStringFormat, Args)
-        Return IsSqlValid(SqlString)
+        Return IsSqlValid(String.Format(SqlStringFormat, Args))
 
     End Function
 
@@ -866,9 +857,8 @@ Public MustInherit Class clsDB
             LastException = Nothing
 
             Dim ar As List(Of String) = New List(Of String)
-            Dim primarykeys As List(Of String) = New List(Of String)
             For Each dc As DataColumn In dtTemplate.Columns
-                Dim s As String = AddBrackets(GetValidObjectName((dc.ColumnName))) & " "
+                Dim s As String = AddBrackets(GetValidObjectName(dc.ColumnName)) & " "
 
                 If dc.DataType Is GetType(String) Then
                     Select Case dbType
@@ -1368,18 +1358,16 @@ Public MustInherit Class clsDB
 
         Dim dataReader As Common.DbDataReader = Nothing
         Try
-            Dim dtTarget As DataTable = DT
             For idx As Integer = 0 To ColumnNames.Length - 1
-                dtTarget.Columns.Add(ColumnNames(idx), Choose(ColumnTypes(idx) + 1, GetType(String), GetType(Double), GetType(Integer), GetType(Boolean), GetType(Date)))
+                DT.Columns.Add(ColumnNames(idx), Choose(ColumnTypes(idx) + 1, GetType(String), GetType(Double), GetType(Integer), GetType(Boolean), GetType(Date)))
             Next
 
             dataReader = Me.ExecuteReader(SqlString)
             While dataReader IsNot Nothing AndAlso dataReader.Read
                 Dim vals(ColumnNames.Length - 1) As Object
                 dataReader.GetValues(vals)
-                dtTarget.Rows.Add(vals)
+                DT.Rows.Add(vals)
             End While
-            dtTarget = Nothing
 
             Return True
 
@@ -1949,8 +1937,7 @@ Public MustInherit Class clsDB
                 If Not OpenConnection() Then Return Nothing
                 dt = dbConnection.GetSchema("ReservedWords")
                 For Each dr As DataRow In dt.Rows
-                    Dim keyword As String = "ReservedWord"
-                    ReservedWords.Add(dr.Item(keyword))
+                    ReservedWords.Add(dr.Item("ReservedWord"))
                 Next
             Catch ex As Exception
                 LastException = ex
@@ -2174,12 +2161,10 @@ Public MustInherit Class clsDB
         Dim tran As Common.DbTransaction = Nothing
         Dim tfp As FileIO.TextFieldParser = Nothing
         Try
-            Dim starttick As Integer = My.Computer.Clock.TickCount
-
             Cancelled = False
             If Not My.Computer.FileSystem.FileExists(ImportFileName) Then Return False
             reader = New IO.StreamReader(ImportFileName)
-            Dim HeaderLine As String = reader.ReadLine
+            reader.ReadLine()
             If reader.EndOfStream And TableExists(TableName) Then
                 reader.Close()
                 Return True
@@ -2533,9 +2518,6 @@ Public MustInherit Class clsDB
             RaiseEvent Progress(Me, 100, 100, "")
             If anyerrorposted Then Process.Start(rptErrorFileName)
 
-            Dim Elapsed As Integer = My.Computer.Clock.TickCount - starttick
-            Dim recs As Integer = RecordCount - 2
-            Dim ElapsedSeconds As Double = (Elapsed / 1000)
             Return True
 
         Catch ex As Exception

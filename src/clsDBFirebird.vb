@@ -200,14 +200,13 @@ Public Class clsDBFirebird
     ''' </summary>
     Public Overrides Sub RepairDatabase(Optional ByVal Interactive As Boolean = False)
         If DatabaseType = enumDBType.Firebird_Embedded Then
-            Dim ComputerModule As Microsoft.VisualBasic.Devices.Computer = My.Computer
             Dim DataFileName As String = DataSource
             ' For example, C:\data\proj.fdb gives C:\data\proj.bak.
             Dim BackupFileName As String = Path.ChangeExtension(DataSource, ".bak")
 
             ' A stale backup from an earlier run is removed so this run writes a new one.
-            If (ComputerModule.FileSystem.FileExists(BackupFileName)) Then
-                ComputerModule.FileSystem.DeleteFile(BackupFileName)
+            If My.Computer.FileSystem.FileExists(BackupFileName) Then
+                My.Computer.FileSystem.DeleteFile(BackupFileName)
             End If
 
             Try

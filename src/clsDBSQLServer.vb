@@ -47,9 +47,9 @@ Public Class clsDBSQLServer
 		Dim cb As New SqlClient.SqlCommandBuilder(CType(db_da, SqlClient.SqlDataAdapter))
 		' The commands are cloned so they stay assigned to the adapter after the builder is
 		' disposed below.
-		db_da.InsertCommand = CType(cb.GetInsertCommand().Clone, SqlClient.SqlCommand)
-		db_da.UpdateCommand = CType(cb.GetUpdateCommand().Clone, SqlClient.SqlCommand)
-		db_da.DeleteCommand = CType(cb.GetDeleteCommand().Clone, SqlClient.SqlCommand)
+		db_da.InsertCommand = cb.GetInsertCommand().Clone
+		db_da.UpdateCommand = cb.GetUpdateCommand().Clone
+		db_da.DeleteCommand = cb.GetDeleteCommand().Clone
 		cb.Dispose()
 		cb = Nothing
 	End Sub
@@ -163,7 +163,6 @@ Public Class clsDBSQLServer
 		Dim sqlBC As SqlBulkCopy = Nothing
 		Dim dt As DataTable = Nothing
 		Try
-			Dim TickCount As Integer = My.Computer.Clock.TickCount
 			Cancelled = False
 			' Nothing in a Boolean function returns False.
 			If Not My.Computer.FileSystem.FileExists(ImportFileName) Then Return Nothing
@@ -383,8 +382,6 @@ Public Class clsDBSQLServer
 			dbConnection.Close()  'Close the connection to the server
 			UpdateRecordTimeStamp(TableName)
 			RaiseProgress(100, 100)
-			Dim RecordsWritten As Integer = i - 2
-			Dim ElapsedSeconds As Double = (My.Computer.Clock.TickCount - TickCount) / 1000.0#
             Return True
 		Catch ex As Exception
 			Throw
@@ -406,7 +403,6 @@ Public Class clsDBSQLServer
 		Dim sqlBC As SqlBulkCopy = Nothing
 		Dim dt As DataTable = Nothing
 		Try
-			Dim TickCount As Integer = My.Computer.Clock.TickCount
 			Cancelled = False
 			TableName = GetValidTableName(TableName)
 			If TableName = "" Then Return False
@@ -535,8 +531,6 @@ Public Class clsDBSQLServer
 			dbConnection.Close()  'Close the connection to the server
 			UpdateRecordTimeStamp(TableName)
 			RaiseProgress(100, 100)
-			Dim RecordsWritten As Integer = dt.Rows.Count
-			Dim ElapsedSeconds As Double = (My.Computer.Clock.TickCount - TickCount) / 1000.0#
             Return True
 		Catch ex As Exception
 			Throw
@@ -560,7 +554,6 @@ Public Class clsDBSQLServer
         Dim CurrentThreadCulture As String = My.Application.Culture.Name
         Try
             RaiseProgress(0, 100, String.Format("Importing data into {0}", TableName))
-            Dim TickCount As Integer = My.Computer.Clock.TickCount
 			Cancelled = False
 			TableName = GetValidTableName(TableName)
 			If TableName = "" Then Return False
@@ -695,8 +688,6 @@ Public Class clsDBSQLServer
             dbConnection.Close()  'Close the connection to the server
             UpdateRecordTimeStamp(TableName)
             RaiseProgress(100, 100)
-            Dim RecordsWritten As Integer = dt.Rows.Count
-            Dim ElapsedSeconds As Double = (My.Computer.Clock.TickCount - TickCount) / 1000.0#
             Return True
         Catch ex As Exception
             Throw

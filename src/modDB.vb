@@ -92,7 +92,6 @@ Module modDB
     ''' Appends a 24-hour time to the culture date pattern.
     ''' </summary>
     Friend Function MyDateTimeFormat() As String
-        Dim dfi = My.Application.Culture.DateTimeFormat
         Return MyDateFormat() & " HH:mm"
 
     End Function
