@@ -2,7 +2,7 @@ Imports WRDB.DBProviders
 Imports Xunit
 
 ''' <summary>
-''' Job 14: the error that every provider raises for a failing statement.
+''' The error that every provider raises for a failing statement.
 ''' </summary>
 Public Class DbSqlExceptionTests
 

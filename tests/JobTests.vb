@@ -5,8 +5,8 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Jobs 3 to 9 of the library, run the way a calling program runs them, on the engine that each
-''' derived class opens through clsDB.GetDataProvider.
+''' SQL run and tables filled, browsed, made, upgraded, imported and exported, the way a calling
+''' program does it, on the engine that each derived class opens through clsDB.GetDataProvider.
 ''' </summary>
 Public MustInherit Class JobTests
     Implements IDisposable

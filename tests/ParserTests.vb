@@ -2,7 +2,7 @@ Imports WRDB.DBProviders
 Imports Xunit
 
 ''' <summary>
-''' Job 13: clsSQLParser.
+''' A SELECT split into its parts by clsSQLParser.
 ''' </summary>
 Public Class ParserTests
 

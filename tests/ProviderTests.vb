@@ -3,7 +3,8 @@ Imports WRDB.DBProviders
 Imports Xunit
 
 ''' <summary>
-''' Job 1 for the engines that need no server here, and job 2 on the SQL Server Compact stand-in.
+''' Providers opened for the engines that need no server here, and a database created on the SQL
+''' Server Compact stand-in.
 ''' </summary>
 Public Class ProviderTests
 

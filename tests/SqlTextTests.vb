@@ -2,7 +2,7 @@ Imports WRDB.DBProviders
 Imports Xunit
 
 ''' <summary>
-''' Job 10: the SQL that each engine is given, which needs no server.
+''' The SQL that each engine is given, which needs no server.
 ''' </summary>
 Public Class SqlTextTests
 
