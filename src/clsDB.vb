@@ -980,12 +980,12 @@ Public MustInherit Class clsDB
                 If ExecuteNonQuery(sqlstring) = -2 Then Throw New DbSqlException("An error occurred while trying to upgrade the table.", sqlstring)
             Next
 
-            Dim cols2 As New List(Of String)
+            Dim TemplateCols As New List(Of String)
             For i As Integer = 0 To dtTemplate.Columns.Count - 1
-                cols2.Add(dtTemplate.Columns(i).ColumnName.ToUpper)
+                TemplateCols.Add(dtTemplate.Columns(i).ColumnName.ToUpper)
             Next
             For Each ColumnName As String In cols
-                If Not cols2.Contains(ColumnName) Then
+                If Not TemplateCols.Contains(ColumnName) Then
                     If GetIndexList(TableName).Contains(ColumnName) Or TableName = "Tracking" Then
                         UpgradeTableBruteForce(TableName, dtTemplate)
                     Else
@@ -1626,7 +1626,6 @@ Public MustInherit Class clsDB
 
             Dim idx As Long = 0
             Dim dt As DataTable = dr.GetSchemaTable
-            Dim ColumnNames(dt.Rows.Count - 1), Field_Size(dt.Rows.Count - 1), Field_Precision(dt.Rows.Count - 1), Types(dt.Rows.Count - 1) As String
             Dim ObjectType_Column As Integer = -1
             Dim firstfield As Boolean = False
             For col As Integer = 0 To dt.Rows.Count - 1
@@ -3043,10 +3042,6 @@ Public MustInherit Class clsDB
     Private WithEvents dt As DataTable
 
     Private Sub dt_RowChanged(ByVal sender As System.Object, ByVal e As System.Data.DataRowChangeEventArgs) Handles dt.RowChanged
-
-        Static RecNo As Integer = Integer.MinValue
-        If RecNo = Integer.MaxValue Then RecNo = Integer.MinValue
-        RecNo += 1
 
         If dbCancelled AndAlso dbType <> enumDBType.Firebird AndAlso dbType <> enumDBType.Firebird_Embedded Then db_da.SelectCommand.Cancel()
 

@@ -313,11 +313,11 @@ Public Class clsDBSQLServer
 								' failure sends the whole line to the error log.
 								dr(fldIn) = TestNull(Double.Parse(inLine(j), System.Globalization.CultureInfo.InvariantCulture))
 							ElseIf aType(j) Is GetType(DateTime) Then
-								Dim dt1 As DateTime = Date.MinValue
+								Dim dval As DateTime = Date.MinValue
 								' Dates that cannot be parsed are stored as NULL rather than
 								' logged as errors.
-								If Date.TryParse(inLine(j), System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt1) Then
-									dr(fldIn) = dt1
+								If Date.TryParse(inLine(j), System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dval) Then
+									dr(fldIn) = dval
 								Else
 									dr(fldIn) = DBNull.Value
 								End If
